@@ -149,16 +149,16 @@ Partial Public Class MainWindow
                     Try
                         ' Caso GLB nativo (richiede il salvataggio temporaneo seguito da conversione manuale)
                         If puntaAlFile Then
-                            exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpId)
+                            If Not exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpId) Then Throw New Exception("Assimp non ha esportato il formato " & formatoAssimpId)
                             puntaAlFile = False
                         Else
-                            exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpId)
+                            If Not exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpId) Then Throw New Exception("Assimp non ha esportato il formato " & formatoAssimpId)
                         End If
                     Catch exPrimario As Exception
                         ' Fallback al formato alternativo (gltf1/generico)
                         If Not String.IsNullOrEmpty(formatoAssimpAlternativo) Then
                             Try
-                                exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpAlternativo)
+                                If Not exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpAlternativo) Then Throw New Exception("Assimp non ha esportato il formato " & formatoAssimpAlternativo)
                                 puntaAlFile = False
                             Catch exAlt As Exception
                                 ' Se il fallback su GLTF2 aveva invece la necessità di GLB nativo:
@@ -167,10 +167,10 @@ Partial Public Class MainWindow
                                         ' If this attempt fails it falls to the plain "gltf"
                                         ' export. If that throws too, the exception reaches the
                                         ' outer handler.
-                                        exporter.ExportFile(scenaCorrente, glbSalvataggioTemporaneo, "gltf2")
+                                        If Not exporter.ExportFile(scenaCorrente, glbSalvataggioTemporaneo, "gltf2") Then Throw New Exception("Assimp non ha esportato il formato gltf2")
                                     Catch
                                         ' Prova come gltf base nativo
-                                        exporter.ExportFile(scenaCorrente, glbSalvataggioTemporaneo, "gltf")
+                                        If Not exporter.ExportFile(scenaCorrente, glbSalvataggioTemporaneo, "gltf") Then Throw New Exception("Assimp non ha esportato il formato gltf")
                                     End Try
                                 Else
                                     ' For formats with an alternative, the alternative's error is

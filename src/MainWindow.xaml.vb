@@ -551,6 +551,8 @@ Partial Public Class MainWindow
                     ' Aggiunge il componente al gruppo della scena
                     groupOutput.Children.Add(geoModel)
                 Next
+                Me.TxtVertici.Text = "Vertici: " & totaleVertici.ToString("N0")
+                Me.TxtPoligoni.Text = "Poligoni: " & totalePoligoni.ToString("N0")
             End If
 
             ' Memorizza la scena per l'esportazione

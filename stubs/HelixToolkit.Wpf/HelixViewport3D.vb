@@ -36,14 +36,13 @@ Namespace HelixToolkit.Wpf
         Public Sub ZoomExtents()
             Dim bounds As Rect3D = Rect3D.Empty
             For Each visual As Visual3D In viewport.Children
-                bounds.Union(VisualTreeHelper.GetContentBounds(visual))
                 bounds.Union(VisualTreeHelper.GetDescendantBounds(visual))
             Next
             If bounds.IsEmpty Then Return
 
             Dim centre As New Point3D(bounds.X + bounds.SizeX / 2, bounds.Y + bounds.SizeY / 2, bounds.Z + bounds.SizeZ / 2)
             Dim radius As Double = New Vector3D(bounds.SizeX, bounds.SizeY, bounds.SizeZ).Length / 2
-            ' FieldOfView is horizontal; in a view taller than wide the vertical angle is the narrower.
+            ' FieldOfView is horizontal; in a view wider than tall the vertical angle is the narrower.
             Dim halfAngle As Double = camera.FieldOfView * Math.PI / 360
             If ActualWidth > 0 AndAlso ActualHeight < ActualWidth Then halfAngle = Math.Atan(Math.Tan(halfAngle) * ActualHeight / ActualWidth)
             Dim distance As Double = radius / Math.Sin(halfAngle)

@@ -361,11 +361,10 @@ Partial Public Class MainWindow
 
         Using context As New Assimp.AssimpContext()
             ' Triangulate turns polygon faces into three-index faces. GenerateNormals adds normals
-            ' only where the file has none. FlipUVs flips V to match the top-left texture origin
-            ' WPF uses.
+            ' only where the file has none. V is flipped to the top-left texture origin WPF uses
+            ' only in the WPF mesh, so the stored scene keeps the file's UVs for export.
             Dim opzioniPostProcessing = Assimp.PostProcessSteps.Triangulate Or
-                                        Assimp.PostProcessSteps.GenerateNormals Or
-                                        Assimp.PostProcessSteps.FlipUVs
+                                        Assimp.PostProcessSteps.GenerateNormals
 
             Dim assimpScene As Assimp.Scene = context.ImportFile(percorsoFile, opzioniPostProcessing)
 
@@ -389,7 +388,7 @@ Partial Public Class MainWindow
                     If meshAssimp.HasTextureCoords(0) Then
                         ' Only UV channel 0 is used, and its third component is discarded.
                         For Each uv As Assimp.Vector3D In meshAssimp.TextureCoordinateChannels(0)
-                            meshWpf.TextureCoordinates.Add(New System.Windows.Point(uv.X, uv.Y))
+                            meshWpf.TextureCoordinates.Add(New System.Windows.Point(uv.X, 1 - uv.Y))
                         Next
                     End If
 
@@ -573,8 +572,7 @@ Partial Public Class MainWindow
 
         Using context As New Assimp.AssimpContext()
             Dim opzioniPostProcessing = Assimp.PostProcessSteps.Triangulate Or
-                                        Assimp.PostProcessSteps.GenerateNormals Or
-                                        Assimp.PostProcessSteps.FlipUVs
+                                        Assimp.PostProcessSteps.GenerateNormals
 
             Dim assimpScene As Assimp.Scene = context.ImportFile(percorsoFile, opzioniPostProcessing)
 
@@ -595,7 +593,7 @@ Partial Public Class MainWindow
 
                     If meshAssimp.HasTextureCoords(0) Then
                         For Each uv As Assimp.Vector3D In meshAssimp.TextureCoordinateChannels(0)
-                            meshWpf.TextureCoordinates.Add(New System.Windows.Point(uv.X, uv.Y))
+                            meshWpf.TextureCoordinates.Add(New System.Windows.Point(uv.X, 1 - uv.Y))
                         Next
                     End If
 

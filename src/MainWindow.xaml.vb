@@ -199,6 +199,11 @@ Partial Public Class MainWindow
                         Dim binaryData As Byte() = New Byte() {}
                         If File.Exists(pathBin) Then
                             binaryData = File.ReadAllBytes(pathBin)
+                            ' The BIN chunk takes the place of the .bin deleted below, and a GLB
+                            ' names its BIN chunk with a first buffer that has no "uri".
+                            Dim gltfRadice As System.Text.Json.Nodes.JsonNode = System.Text.Json.Nodes.JsonNode.Parse(gltfJson)
+                            gltfRadice("buffers")(0).AsObject().Remove("uri")
+                            gltfJson = gltfRadice.ToJsonString()
                         End If
 
                         ' 3. Allinea a 4 byte il padding dell'header JSON e del chunk binario

@@ -722,7 +722,16 @@ Partial Public Class MainWindow
                 Dim indiceTerzoVertice As Integer = hitTestMesh3D.VertexIndex3
 
                 ' Calcolo dell'indice del poligono selezionato
+                ' VertexIndex1 \ 3 holds only for a mesh without TriangleIndices; an indexed mesh
+                ' may share vertices, so its triangle is the one whose three indices were hit.
                 Dim indicePoligono As Integer = hitTestMesh3D.VertexIndex1 \ 3
+                Dim indiciTriangoli As Int32Collection = hitTestMesh3D.MeshHit.TriangleIndices
+                For t As Integer = 0 To indiciTriangoli.Count - 3 Step 3
+                    If indiciTriangoli(t) = indicePrimoVertice AndAlso indiciTriangoli(t + 1) = indiceSecondoVertice AndAlso indiciTriangoli(t + 2) = indiceTerzoVertice Then
+                        indicePoligono = t \ 3
+                        Exit For
+                    End If
+                Next
 
                 ' Visualizzazione dei risultati in forma testuale
                 Me.TxtSelezionato.Text = $"Triangolo Cliccato: #{indicePoligono} (Vertici: {indicePrimoVertice}, {indiceSecondoVertice}, {indiceTerzoVertice})"

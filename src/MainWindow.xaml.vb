@@ -477,6 +477,7 @@ Partial Public Class MainWindow
                                                 End Using
                                             Catch exEmb As Exception
                                                 ' Ignora errori durante la lettura dei bitmap incorporati corrotti
+                                                bitmapTexture = Nothing
                                             End Try
                                         End If
                                     End If
@@ -495,6 +496,7 @@ Partial Public Class MainWindow
                                         bitmapTexture.Freeze()
                                     Catch exBmp As Exception
                                         ' Ignora errori nel caricamento della texture su file
+                                        bitmapTexture = Nothing
                                     End Try
                                 End If
                             End If
@@ -519,6 +521,7 @@ Partial Public Class MainWindow
                                         bitmapTexture.Freeze()
                                     End Using
                                 Catch ex As Exception
+                                    bitmapTexture = Nothing
                                 End Try
                             End If
                         End If

@@ -504,10 +504,11 @@ Partial Public Class MainWindow
 
                         ' ========================================================================
                         ' FALLBACK UNIVERSALE ALLE TEXTURE INCORPORATE DEL FILE (ESSENZIALE PER GLB)
-                        ' Se non abbiamo materiali/slot testuali espliciti, controlliamo se il file
+                        ' Se lo slot texture del materiale non porta a un'immagine, controlliamo se il file
                         ' è un GLB/GLTF contenente texture embed ("*0", "*1"...) prese dalla collection globale!
+                        ' A material without a texture slot keeps its colour below.
                         ' ========================================================================
-                        If bitmapTexture Is Nothing AndAlso assimpScene.HasTextures AndAlso assimpScene.TextureCount > 0 Then
+                        If foundTexture AndAlso bitmapTexture Is Nothing AndAlso assimpScene.HasTextures AndAlso assimpScene.TextureCount > 0 Then
                             ' Legge la prima immagine incorporata presente nel file GLB
                             Dim assimpEmbTex As Assimp.EmbeddedTexture = assimpScene.Textures(0)
                             If assimpEmbTex.IsCompressed Then

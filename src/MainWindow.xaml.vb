@@ -330,7 +330,7 @@ Partial Public Class MainWindow
             Try
                 ' Caricamento tramite l'integrazione della potente libreria AssimpNet
                 Dim percorsoFile As String = openDialog.FileName
-                Dim estensione As String = System.IO.Path.GetExtension(percorsoFile)
+                Dim estensione As String = System.IO.Path.GetExtension(percorsoFile).ToLowerInvariant()
                 Dim modelloImportato As Model3DGroup
 
                 ' I file FBX/GLTF/GLB passano dal caricamento con ricerca estesa delle texture (anche incorporate)

@@ -338,7 +338,7 @@ Partial Public Class MainWindow
                     modelloImportato = CaricaModelloConAssimp(openDialog.FileName)
                 Else
                     MessageBox.Show("Estensione: " & estensione)
-                    modelloImportato = CaricaModelloConAssimp1(openDialog.FileName)
+                    modelloImportato = CaricaModelloConTextureIncorporate(openDialog.FileName)
                 End If
 
                 ContenitoreModello.Content = modelloImportato
@@ -357,7 +357,7 @@ Partial Public Class MainWindow
     ' PARSING E ESTRAZIONE 3D DELLE GEOMETRIE VIA ASSIMPNET
     ' =================================================================
 
-    Private Function CaricaModelloConAssimp1(percorsoFile As String) As Model3DGroup
+    Private Function CaricaModelloConTextureIncorporate(percorsoFile As String) As Model3DGroup
         Dim groupOutput As New Model3DGroup()
         Dim directoryBase As String = System.IO.Path.GetDirectoryName(percorsoFile)
 
@@ -585,7 +585,7 @@ Partial Public Class MainWindow
 
             Dim assimpScene As Assimp.Scene = context.ImportFile(percorsoFile, opzioniPostProcessing)
 
-            ' Unlike CaricaModelloConAssimp1, a file without meshes is rejected with an exception
+            ' Unlike CaricaModelloConTextureIncorporate, a file without meshes is rejected with an exception
             ' before the stored scene is replaced.
             If assimpScene IsNot Nothing AndAlso assimpScene.HasMeshes Then
                 For Each meshAssimp As Assimp.Mesh In assimpScene.Meshes

@@ -67,7 +67,7 @@ Partial Public Class MainWindow
             Dim percorsoSalvataggio As String = saveDialog.FileName
             Dim formatoAssimpId As String = "" ' Formato primario
             Dim formatoAssimpAlternativo As String = "" ' Formato di ripiego (text/asset)
-            Dim puntaAlFile As Boolean = False
+            Dim glbDaConvertire As Boolean = False
             Dim glbSalvataggioTemporaneo As String = ""
 
             ' Decodifica dell'estensione scelta e a quale formato mappa nativamente la DLL
@@ -86,7 +86,7 @@ Partial Public Class MainWindow
                     ' Se fallisce, useremo il GLTF2 testuale e lo convertiremo nativamente in binario GLB!
                     formatoAssimpId = "glb2"
                     formatoAssimpAlternativo = "glb"
-                    puntaAlFile = True
+                    glbDaConvertire = True
                     ' The temporary .gltf takes the target's folder and base name, so
                     ' "Modello.glb" is staged as "Modello.gltf" beside it.
                     glbSalvataggioTemporaneo = Path.ChangeExtension(percorsoSalvataggio, ".gltf")
@@ -148,9 +148,9 @@ Partial Public Class MainWindow
                     ' below. Without an alternative, the primary error is rethrown unchanged.
                     Try
                         ' Caso GLB nativo (richiede il salvataggio temporaneo seguito da conversione manuale)
-                        If puntaAlFile Then
+                        If glbDaConvertire Then
                             If Not exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpId) Then Throw New Exception("Assimp non ha esportato il formato " & formatoAssimpId)
-                            puntaAlFile = False
+                            glbDaConvertire = False
                         Else
                             If Not exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpId) Then Throw New Exception("Assimp non ha esportato il formato " & formatoAssimpId)
                         End If
@@ -159,10 +159,10 @@ Partial Public Class MainWindow
                         If Not String.IsNullOrEmpty(formatoAssimpAlternativo) Then
                             Try
                                 If Not exporter.ExportFile(scenaCorrente, percorsoSalvataggio, formatoAssimpAlternativo) Then Throw New Exception("Assimp non ha esportato il formato " & formatoAssimpAlternativo)
-                                puntaAlFile = False
+                                glbDaConvertire = False
                             Catch exAlt As Exception
                                 ' Se il fallback su GLTF2 aveva invece la necessità di GLB nativo:
-                                If puntaAlFile Then
+                                If glbDaConvertire Then
                                     Try
                                         ' If this attempt fails it falls to the plain "gltf"
                                         ' export. If that throws too, the exception reaches the
@@ -187,7 +187,7 @@ Partial Public Class MainWindow
                 ' ========================================================================
                 ' CONVERSIONE NATIVA GLB: Genera un file GLB reale se la DLL non lo supporta
                 ' ========================================================================
-                If puntaAlFile AndAlso File.Exists(glbSalvataggioTemporaneo) Then
+                If glbDaConvertire AndAlso File.Exists(glbSalvataggioTemporaneo) Then
                     Try
                         ' 1. Legge il JSON testuale esportato temporaneamente
                         Dim gltfJson As String = File.ReadAllText(glbSalvataggioTemporaneo)

@@ -236,19 +236,19 @@ Partial Public Class MainWindow
                         Using fs As New FileStream(percorsoSalvataggio, FileMode.Create, FileAccess.Write)
                             Using bw As New BinaryWriter(fs)
                                 ' Header GLB (12 bytes)
-                                bw.Write(CUnsignedInt(&H46546C67)) ' Magic "glTF" (0x46546C67)
-                                bw.Write(CUnsignedInt(2))          ' Versione GLB 2
+                                bw.Write(&H46546C67UI) ' Magic "glTF" (0x46546C67)
+                                bw.Write(2UI)          ' Versione GLB 2
                                 ' Total length is the header plus each chunk's 8-byte header and
                                 ' padded data. A 1001-byte JSON padded to 1004 with a 500-byte BIN
                                 ' gives 12 + 8 + 1004 + 8 + 500 = 1532. The BIN part is added only
                                 ' when a BIN chunk is actually written below.
-                                Dim glbTotalSize As UInteger = CUInt(12 + 8 + CUInt(jsonBytes.Length)) ' 12 byte header + formato chunk (8 bytes)
-                                If binaryData.Length > 0 Then glbTotalSize = CUInt(glbTotalSize + (8 + CUInt(binaryData.Length)))
+                                Dim glbTotalSize As UInteger = CUInt(12 + 8 + jsonBytes.Length) ' 12 byte header + formato chunk (8 bytes)
+                                If binaryData.Length > 0 Then glbTotalSize += CUInt(8 + binaryData.Length)
                                 bw.Write(glbTotalSize)
 
                                 ' Chunk JSON (0x4E4F534A = "JSON")
                                 bw.Write(CUInt(jsonBytes.Length))
-                                bw.Write(CUnsignedInt(&H4E4F534A))
+                                bw.Write(&H4E4F534AUI)
                                 bw.Write(jsonBytes)
 
                                 ' Chunk BIN (0x004E4942 = "BIN")
@@ -256,7 +256,7 @@ Partial Public Class MainWindow
                                     ' With no .bin data the file ends after the JSON chunk, and
                                     ' the total length above already leaves this chunk out.
                                     bw.Write(CUInt(binaryData.Length))
-                                    bw.Write(CUnsignedInt(&H4E4942)) ' Magic "BIN"
+                                    bw.Write(&H4E4942UI) ' Magic "BIN"
                                     bw.Write(binaryData)
                                 End If
                             End Using
@@ -280,13 +280,6 @@ Partial Public Class MainWindow
             End Try
         End If
     End Sub
-
-    ' Funzione helper per convertire in modo sicuro i valori interi nelle costanti uint32 (GLB)
-    Private Function CUnsignedInt(valore As Long) As UInteger
-        ' Convert.ToUInt32 throws OverflowException on negative values or values above
-        ' UInteger.MaxValue instead of wrapping.
-        Return Convert.ToUInt32(valore)
-    End Function
 
     ' Risolve un percorso rispetto alla cartella indicata, solo se resta al suo interno
     Private Function PercorsoInCartella(cartellaBase As String, percorso As String) As String

@@ -674,14 +674,8 @@ Partial Public Class MainWindow
                 Next
 
                 ' Aggiorna le statistiche del modello nell'interfaccia
-                Dim vertexCount As Integer = totaleVertici
-                Dim faceCount As Integer = totalePoligoni
-                ' Invoke runs the update synchronously, and from the click handler it is already
-                ' on the UI thread.
-                System.Windows.Application.Current.Dispatcher.Invoke(Sub()
-                                                                         Me.TxtVertici.Text = "Vertici: " & vertexCount.ToString("N0")
-                                                                         Me.TxtPoligoni.Text = "Poligoni: " & faceCount.ToString("N0")
-                                                                     End Sub)
+                Me.TxtVertici.Text = "Vertici: " & totaleVertici.ToString("N0")
+                Me.TxtPoligoni.Text = "Poligoni: " & totalePoligoni.ToString("N0")
             Else
                 ' Eccezione sintetica nel caso non esistano elementi geometrici leggibili al suo interno
                 Throw New Exception("Il file non contiene mesh geometriche valide.")
@@ -902,10 +896,9 @@ Partial Public Class MainWindow
         Dim bB As Byte = CByte(SldColoreB.Value)
 
         ' Aggiorna all'istante il colore della luce principale della Viewport
-        Dim colorePrimario = System.Windows.Media.Color.FromRgb(bR, bG, bB)
         ' With the warm preset 255, 197, 143 the secondary light gets 102, 79, 57, which is 40%
         ' rounded. A value of 255 gives the 102 grey it starts with.
-        Me.LucePrimaria.Color = colorePrimario
+        Me.LucePrimaria.Color = System.Windows.Media.Color.FromRgb(bR, bG, bB)
 
         ' La luce secondaria segue al 40% la colorazione della luce principale
         Me.LuceSecondaria.Color = System.Windows.Media.Color.FromRgb(CByte(bR * 0.4), CByte(bG * 0.4), CByte(bB * 0.4))

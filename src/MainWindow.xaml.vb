@@ -11,21 +11,6 @@ Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
 Imports System.Windows.Media.Media3D
 
-' ==============================================================================================================
-' ALIAS PER RISOLVERE CONFLITTI TRA ASSIMP E LE CLASSI BASE DI .NET/WPF (es. Color4D vs Color, Matrix4x4 vs Matrix)
-' ==============================================================================================================
-Imports AssimpColor4D = Assimp.Color4D
-Imports AssimpVector3D = Assimp.Vector3D
-Imports AssimpMesh = Assimp.Mesh
-Imports AssimpMaterial = Assimp.Material
-Imports AssimpTextureSlot = Assimp.TextureSlot
-
-' Alias per le classi grafiche WPF
-Imports WpfPoint = System.Windows.Point
-Imports WpfPoint3D = System.Windows.Media.Media3D.Point3D
-Imports WpfVector3D = System.Windows.Media.Media3D.Vector3D
-Imports WpfColor = System.Windows.Media.Color
-
 Partial Public Class MainWindow
     ' =================================================================
     ' VARIABILE DI STATO PER L'ESPORTAZIONE (Tiene in memoria la scena)
@@ -526,7 +511,7 @@ Partial Public Class MainWindow
                             wpfMaterial = New System.Windows.Media.Media3D.DiffuseMaterial(brushTexture)
                         Else
                             ' Fallback colore se non c'è immagine, ma c'è un colore materiale standard generico
-                            Dim matColor As AssimpColor4D = matAssimp.ColorDiffuse
+                            Dim matColor As Assimp.Color4D = matAssimp.ColorDiffuse
                             ' Pure black counts as "no colour" and keeps the dark grey default.
                             If matColor.R <> 0.0F OrElse matColor.G <> 0.0F OrElse matColor.B <> 0.0F Then
                                 ' Components are expected in 0..1. CByte rounds half to even, so

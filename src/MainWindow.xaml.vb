@@ -28,7 +28,7 @@ Partial Public Class MainWindow
     End Sub
 
     ' =================================================================
-    ' FUNZIONALITÀ 1: Salvataggio e Esportazione del Modello 3D
+    ' FUNZIONALITÀ: Salvataggio e Esportazione del Modello 3D
     ' =================================================================
     Private Sub BtnSalvaFile_Click(sender As Object, e As RoutedEventArgs)
         ' Se non c'è nulla caricato in Assimp, blocca l'operazione

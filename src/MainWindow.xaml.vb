@@ -522,8 +522,8 @@ Partial Public Class MainWindow
                                     CByte(matColor.R * 255),
                                     CByte(matColor.G * 255),
                                     CByte(matColor.B * 255))
-                                Dim syncBrush As New SolidColorBrush(wpfColor)
-                                wpfMaterial = New System.Windows.Media.Media3D.DiffuseMaterial(syncBrush)
+                                Dim brushColore As New SolidColorBrush(wpfColor)
+                                wpfMaterial = New System.Windows.Media.Media3D.DiffuseMaterial(brushColore)
                             End If
                         End If
                     End If

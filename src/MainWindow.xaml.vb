@@ -563,8 +563,8 @@ Partial Public Class MainWindow
 
             Dim assimpScene As Assimp.Scene = context.ImportFile(percorsoFile, opzioniPostProcessing)
 
-            ' Unlike CaricaModelloConTextureIncorporate, a file without meshes is rejected with an exception
-            ' before the stored scene is replaced.
+            ' Unlike CaricaModelloConTextureIncorporate, a file without meshes is rejected with an
+            ' exception before the stored scene is replaced.
             If assimpScene IsNot Nothing AndAlso assimpScene.HasMeshes Then
                 For Each meshAssimp As Assimp.Mesh In assimpScene.Meshes
                     totaleVertici += meshAssimp.VertexCount

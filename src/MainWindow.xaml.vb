@@ -881,11 +881,11 @@ Partial Public Class MainWindow
         Dim bB As Byte = CByte(SldColoreB.Value)
 
         ' Aggiorna all'istante il colore della luce principale della Viewport
-        ' With the warm preset 255, 197, 143 the secondary light gets 102, 79, 57, which is 40%
-        ' rounded. A value of 255 gives the 102 grey it starts with.
         Me.LucePrimaria.Color = System.Windows.Media.Color.FromRgb(bR, bG, bB)
 
         ' La luce secondaria segue al 40% la colorazione della luce principale
+        ' With the warm preset 255, 197, 143 the secondary light gets 102, 79, 57, which is 40%
+        ' rounded. A value of 255 gives the 102 grey it starts with.
         Me.LuceSecondaria.Color = System.Windows.Media.Color.FromRgb(CByte(bR * 0.4), CByte(bG * 0.4), CByte(bB * 0.4))
     End Sub
 
